@@ -14,7 +14,7 @@ Public Class RectangleObject
     ''' Same side indexing. ImpactB marks contact in the previous step; ImpactN counts contact steps
     ''' weighted by Flexibility.
     ''' </summary>
-    Private ImpactB() As Boolean, ImpactN() As Single
+    Private ImpactB(3) As Boolean, ImpactN(3) As Single
     Public Sub Calculate()
         Dim GrvtFOOO As Single, GrvtNum As Byte
         ' Zero becomes 1e-7 because Mass and Resistance are divisors below and Flexibility goes
@@ -59,10 +59,10 @@ Public Class RectangleObject
         FrwrdX /= 1 + Mass * 10 : FrwrdY /= 1 + Mass * 10
         DrctnX += FrwrdX : DrctnY += FrwrdY
 
-        If ImpactF(0) = True And Location.X > Wall.Width - Size Then DrctnX = 0 : FrwrdX = 0
+        If ImpactF(0) = True And Location.X > Wall.Right - Size Then DrctnX = 0 : FrwrdX = 0
         If ImpactF(1) = True And Location.X < Wall.Left Then DrctnX = 0 : FrwrdX = 0
         If ImpactF(2) = True And Location.Y < Wall.Top Then DrctnY = 0 : FrwrdY = 0
-        If ImpactF(3) = True And Location.Y > Wall.Height - Size Then DrctnY = 0 : FrwrdY = 0
+        If ImpactF(3) = True And Location.Y > Wall.Bottom - Size Then DrctnY = 0 : FrwrdY = 0
 
         Location.X += DrctnX
         Location.Y += DrctnY
@@ -140,14 +140,14 @@ Public Class RectangleObject
         If CInt(Location.Y) > CInt(Wall.Bottom - Size) Then
             If ImpactB(3) = False Then
                 DrctnY = -System.Math.Abs(DrctnY) / ((Flexibility + ImpactN(3)) / Mass + 1)
-                Location.Y = Wall.Bottom - Size + System.Math.Abs(DrctnY)
+                Location.Y = Wall.Bottom - Size - System.Math.Abs(DrctnY)
                 FrwrdY = -System.Math.Abs(FrwrdY)
                 If ImpactF(3) = False And ImpactN(3) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * 10 ^ -7 Then
                     ImpactF(3) = True
                 End If
             Else
                 DrctnY = -System.Math.Abs(DrctnY)
-                Location.Y = Wall.Bottom - Size + System.Math.Abs(DrctnY)
+                Location.Y = Wall.Bottom - Size - System.Math.Abs(DrctnY)
             End If
             ImpactB(3) = True : ImpactN(3) += System.Math.Abs(Flexibility * 10000) / 10000
             If ImpactN(3) >= Short.MaxValue Then ImpactN(3) = Short.MaxValue - 1
