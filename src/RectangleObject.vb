@@ -7,9 +7,9 @@ Public Class RectangleObject
     Private DrctnX As Single, DrctnY As Single, FrwrdX As Single, FrwrdY As Single
     ''' <summary>
     ''' Flags that stop motion along an axis once the object has settled on a side. Index 0 is the
-    ''' right wall, 1 left, 2 top, 3 bottom. Being Shared, one set serves every RectangleObject.
+    ''' right wall, 1 left, 2 top, 3 bottom.
     ''' </summary>
-    Private Shared ImpactF(3) As Boolean
+    Private ImpactF(3) As Boolean
     ''' <summary>
     ''' Same side indexing. ImpactB marks contact in the previous step; ImpactN counts contact steps
     ''' weighted by Flexibility.
@@ -29,14 +29,21 @@ Public Class RectangleObject
         If Wall.Y <> wallchanged.Y Then ImpactF(2) = False : ImpactN(2) = 0
         If Wall.Bottom <> wallchanged.Bottom Then ImpactF(3) = False : ImpactN(3) = 0
         If Wall.Right <> wallchanged.Right Then ImpactF(0) = False : ImpactN(0) = 0
-        ' Only a change in Force is caught here; direction changes clear flags in the Direction
-        ' setter.
         If GChanged.Force <> Gravity.Force Then
             For GrvtNum = 0 To ImpactF.Length - 1
                 ImpactF(GrvtNum) = False : ImpactN(GrvtNum) = 0
             Next
         End If
-        wallchanged = Wall : GChanged.Force = Gravity.Force
+        If GChanged.Direction <> Gravity.Direction Then
+            ' Gravity toward one side frees the object from the opposite side.
+            Select Case Gravity.Direction
+                Case Way.left : ImpactF(0) = False
+                Case Way.right : ImpactF(1) = False
+                Case Way.down : ImpactF(2) = False
+                Case Way.up : ImpactF(3) = False
+            End Select
+        End If
+        wallchanged = Wall : GChanged.Force = Gravity.Force : GChanged.Direction = Gravity.Direction
 
         If Gravity.Activate = True Then
             ' Net buoyant push. Force 1, Mass 1, Density 2 and SpaceDensity 1 give 2*(1-0.5)=1
@@ -179,13 +186,6 @@ Public Class RectangleObject
             End Get
             Set(ByVal value As Way)
                 D = value
-                ' Gravity toward one side frees the object from the opposite side.
-                Select Case value
-                    Case Way.left : ImpactF(0) = False
-                    Case Way.right : ImpactF(1) = False
-                    Case Way.down : ImpactF(2) = False
-                    Case Way.up : ImpactF(3) = False
-                End Select
             End Set
         End Property
         Private D As Way

@@ -1,9 +1,7 @@
-' ImpactF is Shared by every RectangleObject, so all tests stay in this one class, which xunit
-' does not run in parallel.
 Public Class RectangleObjectTests
 
     ' The box of the issue: Wall (0,0,200,100), Size 10, Mass 1, Flexibility 1, Resistance 10,
-    ' Density 2, SpaceDensity 1. Setting Density also clears the Shared settled flags.
+    ' Density 2, SpaceDensity 1.
     Private Shared Function NewBox(X As Single, Y As Single) As RectangleObject
         Dim Box As New RectangleObject
         Box.Wall = New System.Drawing.Rectangle(0, 0, 200, 100)
@@ -87,7 +85,8 @@ Public Class RectangleObjectTests
     End Sub
 
     ' The settle checks use the wall's Right and Bottom, so a wall away from (0,0) settles the box
-    ' too, and one box settled on the floor does not stop another in mid-air.
+    ' too; one box settled on the floor does not stop another in mid-air, nor does a speed given
+    ' to the other free it.
     <Fact>
     Public Sub SettlesOnTheSidesOfAWallAwayFromTheOrigin()
         Dim Box As RectangleObject = NewBox(50, 30)
@@ -102,6 +101,10 @@ Public Class RectangleObjectTests
         Run(200, First, Second)
         Assert.InRange(First.Location.Y, 109, 111)
         Assert.InRange(Second.Location.Y, 109, 111)
+        Dim Settled As Single = First.Location.Y
+        Second.DirectionY = -5
+        Run(1, First)
+        Assert.Equal(Settled, First.Location.Y)
     End Sub
 
     <Fact>
