@@ -16,7 +16,7 @@ Public Class RectangleObject
     ''' </summary>
     Private ImpactB(3) As Boolean, ImpactN(3) As Single
     Public Sub Calculate()
-        Dim GrvtFOOO As Single, GrvtNum As Byte
+        Dim GravityPush As Single, Side As Byte
         ' Zero becomes 1e-7 because Mass and Resistance are divisors below and Flexibility goes
         ' into Log10.
         If Mass = 0 Then Mass = StdMin
@@ -30,8 +30,8 @@ Public Class RectangleObject
         If Wall.Bottom <> wallchanged.Bottom Then ImpactF(3) = False : ImpactN(3) = 0
         If Wall.Right <> wallchanged.Right Then ImpactF(0) = False : ImpactN(0) = 0
         If GChanged.Force <> Gravity.Force Then
-            For GrvtNum = 0 To ImpactF.Length - 1
-                ImpactF(GrvtNum) = False : ImpactN(GrvtNum) = 0
+            For Side = 0 To ImpactF.Length - 1
+                ImpactF(Side) = False : ImpactN(Side) = 0
             Next
         End If
         If GChanged.Direction <> Gravity.Direction Then
@@ -49,15 +49,15 @@ Public Class RectangleObject
             ' Net buoyant push. Force 1, Mass 1, Density 2 and SpaceDensity 1 give 2*(1-0.5)=1
             ' toward the gravity side. A lighter object gets a negative value and moves against
             ' gravity; equal densities give zero.
-            GrvtFOOO = Gravity.Force * Mass * 2 * (D / SD - 1)
-            If D > SD Then GrvtFOOO = Gravity.Force * Mass * 2 * (1 - SD / D)
+            GravityPush = Gravity.Force * Mass * 2 * (D / SD - 1)
+            If D > SD Then GravityPush = Gravity.Force * Mass * 2 * (1 - SD / D)
             ' Direction defaults to 0, which matches no Way value, so no force is applied until it
             ' is set.
             Select Case Gravity.Direction
-                Case Way.down : FrwrdY += GrvtFOOO
-                Case Way.left : FrwrdX -= GrvtFOOO
-                Case Way.right : FrwrdX += GrvtFOOO
-                Case Way.up : FrwrdY -= GrvtFOOO
+                Case Way.down : FrwrdY += GravityPush
+                Case Way.left : FrwrdX -= GravityPush
+                Case Way.right : FrwrdX += GravityPush
+                Case Way.up : FrwrdY -= GravityPush
             End Select
         End If
 
