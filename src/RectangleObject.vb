@@ -74,12 +74,12 @@ Public Class RectangleObject
         Location.X += DrctnX
         Location.Y += DrctnY
 
-        Dim ResitanceMx As Single
+        Dim ResistanceScale As Single
         ' Equals 1000*Mass/|Resistance|. Mass 1 and Resistance 10 give 100, so speed 10 becomes
         ' 10/(1.01*1.1), about 9.
-        ResitanceMx = 20 * Mass / (1 * System.Math.Abs(Resistance) / 50)
-        DrctnX /= (1 + 1 / ResitanceMx) * (1 + System.Math.Abs(DrctnX) / ResitanceMx)
-        DrctnY /= (1 + 1 / ResitanceMx) * (1 + System.Math.Abs(DrctnY) / ResitanceMx)
+        ResistanceScale = 20 * Mass / (System.Math.Abs(Resistance) / 50)
+        DrctnX /= (1 + 1 / ResistanceScale) * (1 + System.Math.Abs(DrctnX) / ResistanceScale)
+        DrctnY /= (1 + 1 / ResistanceScale) * (1 + System.Math.Abs(DrctnY) / ResistanceScale)
 
         ' CInt rounds both sides, so sub-pixel overshoot does not count as a hit.
         If CInt(Location.X) > CInt(Wall.Right - Size) Then
