@@ -1,7 +1,7 @@
 Public Class RectangleObject
     Const StdMin As Double = 10 ^ -7
     Public Resistance, Flexibility, Mass As Single
-    Private D, SD As Single, wallchanged As System.Drawing.Rectangle
+    Private D, SD As Single, LastWall As System.Drawing.Rectangle
     Public Wall As System.Drawing.Rectangle, Gravity As GDirection, Location As System.Drawing.PointF, Size As Single
 
     Private DrctnX As Single, DrctnY As Single, FrwrdX As Single, FrwrdY As Single
@@ -25,16 +25,16 @@ Public Class RectangleObject
         If Flexibility < 0 Then Flexibility = System.Math.Abs(Flexibility)
         ' Moving a side of the wall clears its settled flag and counter so the object can leave
         ' it.
-        If Wall.X <> wallchanged.X Then ImpactF(1) = False : ImpactN(1) = 0
-        If Wall.Y <> wallchanged.Y Then ImpactF(2) = False : ImpactN(2) = 0
-        If Wall.Bottom <> wallchanged.Bottom Then ImpactF(3) = False : ImpactN(3) = 0
-        If Wall.Right <> wallchanged.Right Then ImpactF(0) = False : ImpactN(0) = 0
-        If GChanged.Force <> Gravity.Force Then
+        If Wall.X <> LastWall.X Then ImpactF(1) = False : ImpactN(1) = 0
+        If Wall.Y <> LastWall.Y Then ImpactF(2) = False : ImpactN(2) = 0
+        If Wall.Bottom <> LastWall.Bottom Then ImpactF(3) = False : ImpactN(3) = 0
+        If Wall.Right <> LastWall.Right Then ImpactF(0) = False : ImpactN(0) = 0
+        If LastGravity.Force <> Gravity.Force Then
             For Side = 0 To ImpactF.Length - 1
                 ImpactF(Side) = False : ImpactN(Side) = 0
             Next
         End If
-        If GChanged.Direction <> Gravity.Direction Then
+        If LastGravity.Direction <> Gravity.Direction Then
             ' Gravity toward one side frees the object from the opposite side.
             Select Case Gravity.Direction
                 Case Way.left : ImpactF(0) = False
@@ -43,7 +43,7 @@ Public Class RectangleObject
                 Case Way.up : ImpactF(3) = False
             End Select
         End If
-        wallchanged = Wall : GChanged.Force = Gravity.Force : GChanged.Direction = Gravity.Direction
+        LastWall = Wall : LastGravity.Force = Gravity.Force : LastGravity.Direction = Gravity.Direction
 
         If Gravity.Activate = True Then
             ' Net buoyant push. Force 1, Mass 1, Density 2 and SpaceDensity 1 give 2*(1-0.5)=1
@@ -191,7 +191,7 @@ Public Class RectangleObject
         Private D As Way
         Public Activate As Boolean
     End Structure
-    Private GChanged As GDirection
+    Private LastGravity As GDirection
     Public Property Density() As Single
         Get
             Return D
