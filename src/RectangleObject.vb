@@ -92,7 +92,7 @@ Public Class RectangleObject
                 ' Settles on this side once the counter exceeds 1+log10(16*Flexibility), about 2.2
                 ' for Flexibility 1. The 2e-7 bound excludes the 1e-7 substituted for a zero
                 ' Flexibility.
-                If ImpactF(0) = False And ImpactN(0) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * 10 ^ -7 Then
+                If ImpactF(0) = False And ImpactN(0) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * StdMin Then
                     ImpactF(0) = True
                 End If
             Else
@@ -113,7 +113,7 @@ Public Class RectangleObject
                 DrctnX = System.Math.Abs(DrctnX) / ((Flexibility + ImpactN(1)) / Mass + 1)
                 Location.X = Wall.Left + System.Math.Abs(DrctnX)
                 FrwrdX = System.Math.Abs(FrwrdX)
-                If ImpactF(1) = False And ImpactN(1) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * 10 ^ -7 Then
+                If ImpactF(1) = False And ImpactN(1) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * StdMin Then
                     ImpactF(1) = True
                 End If
             Else
@@ -131,7 +131,7 @@ Public Class RectangleObject
                 DrctnY = System.Math.Abs(DrctnY) / ((Flexibility + ImpactN(2)) / Mass + 1)
                 Location.Y = Wall.Top + System.Math.Abs(DrctnY)
                 FrwrdY = System.Math.Abs(FrwrdY)
-                If ImpactF(2) = False And ImpactN(2) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * 10 ^ -7 Then
+                If ImpactF(2) = False And ImpactN(2) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * StdMin Then
                     ImpactF(2) = True
                 End If
             Else
@@ -149,7 +149,7 @@ Public Class RectangleObject
                 DrctnY = -System.Math.Abs(DrctnY) / ((Flexibility + ImpactN(3)) / Mass + 1)
                 Location.Y = Wall.Bottom - Size - System.Math.Abs(DrctnY)
                 FrwrdY = -System.Math.Abs(FrwrdY)
-                If ImpactF(3) = False And ImpactN(3) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * 10 ^ -7 Then
+                If ImpactF(3) = False And ImpactN(3) > 1 + System.Math.Log10(Flexibility * 16) And Flexibility > 2 * StdMin Then
                     ImpactF(3) = True
                 End If
             Else
