@@ -1,6 +1,6 @@
 Public Class RectangleObjectTests
 
-    ' The box of the issue: Wall (0,0,200,100), Size 10, Mass 1, Flexibility 1, Resistance 10,
+    ' The box every test starts from: Wall (0,0,200,100), Size 10, Mass 1, Flexibility 1, Resistance 10,
     ' Density 2, SpaceDensity 1.
     Private Shared Function NewBox(X As Single, Y As Single) As RectangleObject
         Dim Box As New RectangleObject
