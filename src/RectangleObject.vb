@@ -43,7 +43,7 @@ Public Class RectangleObject
                 Case Way.up : ImpactF(3) = False
             End Select
         End If
-        LastWall = Wall : LastGravity.Force = Gravity.Force : LastGravity.Direction = Gravity.Direction
+        LastWall = Wall : LastGravity = Gravity
 
         If Gravity.Activate = True Then
             ' Net buoyant push. Force 1, Mass 1, Density 2 and SpaceDensity 1 give 2*(1-0.5)=1
